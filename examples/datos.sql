@@ -1,0 +1,11 @@
+-- Sample rows for the stand-in (stubs/), loaded after src/esquema.sql; the tests use them too.
+INSERT INTO SUCURSAL VALUES (1, 1, '001', 'Casa Central');
+INSERT INTO SUCURSAL VALUES (2, 2, '001', 'Matriz');
+INSERT INTO VENDEDOR VALUES (10, 1, '0010  ', 'Ana Gómez', 1, '001-001');
+INSERT INTO VENDEDOR VALUES (11, 1, '0011', 'Luis Benítez', 99, '001-002');
+INSERT INTO VENDEDOR VALUES (12, 1, '0012', 'Marta Ríos', 1, NULL);
+INSERT INTO VENDEDOR VALUES (20, 2, '0020', 'Pedro Acosta', 2, NULL);
+INSERT INTO TIPOCOMPROBANTE VALUES (1, 1, '1', 'Factura Contado');
+INSERT INTO TIPOCOMPROBANTE VALUES (2, 1, '2', 'Recibo');
+INSERT INTO TIPOCOMPROBANTE VALUES (3, 2, '1', 'Factura');
+INSERT INTO RANGOVENDEDOR VALUES (2, 20, 3, 2, 1, 1, 1000, 25, '2026-01-02T08:00:00', '001-001', '12345678', '2026-12-31', '2026-01-01');
