@@ -152,7 +152,7 @@ Public Module ServidorTds
                 End If
             Next
         Next
-        w.Write(Bytes(CByte(&HFD), CUShort(&H11), CUShort(&HC1), CLng(lista.Count)))
+        w.Write(Done(&H11, lista.Count, &HC1)) ' more results follow; rows of a SELECT
         Return CType(w.BaseStream, MemoryStream).ToArray
     End Function
 
@@ -170,8 +170,8 @@ Public Module ServidorTds
         Return texto
     End Function
 
-    Function Done(ByVal estado As Integer, ByVal filas As Long) As Byte()
-        Return Bytes(CByte(&HFD), CUShort(estado), CUShort(0), filas)
+    Function Done(ByVal estado As Integer, ByVal filas As Long, Optional ByVal comando As Integer = 0) As Byte()
+        Return Bytes(CByte(&HFD), CUShort(estado), CUShort(comando), filas)
     End Function
 
     Function Token(ByVal tipo As Byte, ByVal cuerpo() As Byte) As Byte()
