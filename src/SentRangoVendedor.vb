@@ -30,8 +30,11 @@ Public Class SentRangoVendedor
         sqlCodigo = "SELECT RTRIM(NUMVENDEDOR) AS NUMVENDEDOR, CODVENDEDOR FROM VENDEDOR WHERE CODEMPRESA = " & codigo_empresa & ""
         da = New SqlDataAdapter(sqlCodigo, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -47,8 +50,11 @@ Public Class SentRangoVendedor
 
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
 
     End Function
@@ -64,8 +70,11 @@ Public Class SentRangoVendedor
         ' command fail.
         da.SelectCommand.Parameters.AddWithValue("@NUMTIPOCOMPRO", If(codigo_de_busqueda, ""))
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -148,7 +157,7 @@ Public Class SentRangoVendedor
                     Return False
                 End If
             Catch
-
+                Throw
 
             Finally
                 dr.Close()
@@ -156,7 +165,7 @@ Public Class SentRangoVendedor
             End Try
 
         Finally
-
+            cnn.Close()
         End Try
     End Function
 
@@ -169,9 +178,10 @@ Public Class SentRangoVendedor
         cms.Transaction = myTrans
         Try
             sql = ""
-            Me.sql = "DELETE FROM RANGOVENDEDOR WHERE CODCOMPROBANTE = " & Codigo_Comprobante & " /*AND CODSUCURSAL = " & Codigo_Sucursal & "*/ AND CODVENDEDOR = @CODVENDEDOR"
+            Me.sql = "DELETE FROM RANGOVENDEDOR WHERE CODCOMPROBANTE = " & Codigo_Comprobante & " /*AND CODSUCURSAL = " & Codigo_Sucursal & "*/ AND CODVENDEDOR = @CODVENDEDOR AND CODEMPRESA = @CODEMPRESA"
             cms.CommandText = sql
             cms.Parameters.AddWithValue("@CODVENDEDOR", Codigo_VEN)
+            cms.Parameters.AddWithValue("@CODEMPRESA", Codigo_Empresa)
             cms.ExecuteNonQuery()
             cms.Parameters.Clear()
             ' The audit entry is written inside the delete's transaction through cms, after

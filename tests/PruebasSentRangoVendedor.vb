@@ -83,8 +83,10 @@ Public Class PruebasSentRangoVendedor
     <Fact>
     Sub Eliminar_BorraElRangoYLoAudita()
         Assert.True(sent.Insertar(1, 1, "11", 1, 1, 50, 0, 105, "", "", "", ""))
+        Assert.True(sent.Insertar(2, 2, "11", 1, 1, 50, 0, 105, "", "", "", ""))
         Assert.True(sent.Eliminar(1, 1, "11", 1, 1, 50, 0, 105))
-        Assert.Null(Fila("SELECT RANGO1 FROM RANGOVENDEDOR WHERE CODVENDEDOR = 11"))
+        Assert.False(sent.ExisteDetRec(11, 1, 1))
+        Assert.True(sent.ExisteDetRec(11, 2, 1))
         Assert.Equal("Casa Central|Factura ContadoDesde1HASTA50ULTIMO NRO0|0|0|1", Fila("SELECT DESCRIPCION1, DESCRIPCION2, ALTA, MODIFICACION, BAJA FROM AUDITORIA WHERE CODUSUARIO = 105 AND BAJA = 1"))
     End Sub
 
