@@ -21,9 +21,7 @@ Public Class SentRangoVendedor
     Dim fecha As DateTime
     Dim b As DateTime
     Function DsRecorrerCodigo(ByVal codigo_empresa As Integer) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         Dim sqlCodigo As String = ""
         ' RTRIM drops the trailing blanks of padded columns, so callers can compare values
         ' directly.
@@ -40,9 +38,7 @@ Public Class SentRangoVendedor
 
     Function DsRecorrerDescripcionVendedor(ByVal codigo_de_busqueda As Long, codigo_empresa As Integer) As DataSet
 
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         ' With the INNER JOIN, a seller whose CODSUCURSALPERTENECE has no SUCURSAL row returns
         ' no rows. A NULL issuing point comes back as an empty string.
@@ -59,9 +55,7 @@ Public Class SentRangoVendedor
 
     End Function
     Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As String, ByVal codigo_empresa As Integer) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         Me.sql = "SELECT RTRIM(CODCOMPROBANTE) AS CODCOMPROBANTE, rtrim(DESCOMPROBANTE) as DESCOMPROBANTE  FROM TIPOCOMPROBANTE  WHERE NUMTIPOCOMPRO = @NUMTIPOCOMPRO AND CODEMPRESA = " & codigo_empresa & ""
 
@@ -79,7 +73,6 @@ Public Class SentRangoVendedor
     End Function
 
     Function Insertar(ByVal Codigo_Empresa As Long, ByVal Codigo_Sucursal As Long, ByVal Codigo_VEN As String, ByVal Codigo_Comprobante As Long, ByVal Rango1 As Long, ByVal Rango2 As Long, ByVal ultimonumero As Long, ByVal Codigo_Usuario As Long, ByVal PUNTO As String, ByVal TIMBRADO As String, ByVal FECHAVALIDEZ As String, ByVal FECHAINICIOVALIDEZ As String) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cms As SqlCommand = cnn.CreateCommand
         ' The transaction name passed here must match the name given to Rollback below.
@@ -170,7 +163,6 @@ Public Class SentRangoVendedor
     End Function
 
     Function Eliminar(ByVal Codigo_Empresa As Long, ByVal Codigo_Sucursal As Long, ByVal Codigo_VEN As String, ByVal Codigo_Comprobante As Long, ByVal RANGO1 As Long, ByVal RANGO2 As Long, ByVal ULTIMONUMERO As Long, ByVal CODIGO_USUARIO As Long) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cms As SqlCommand = cnn.CreateCommand
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarDetMon")
@@ -204,7 +196,6 @@ Public Class SentRangoVendedor
     End Function
 
     Function Modificar(ByVal Codigo_Empresa As Long, ByVal Codigo_VEN As Long, ByVal Codigo_Comprobante As Long, ByVal Rango1 As Long, ByVal Rango2 As Long, ByVal ultimonumero As Long, ByVal Codigo_Usuario As Long, ByVal codigo_sucursal As Long, ByVal PUNTO As String, ByVal TIMBRADO As String, ByVal FECHAVALIDEZ As String, ByVal FECHAINICIOVALIDEZ As String) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cms As SqlCommand = cnn.CreateCommand
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarMoneda")
@@ -242,9 +233,7 @@ Public Class SentRangoVendedor
     End Function
 
     Function CargarDetNumeroRecibo(ByVal Codigo_empresa As Long, ByVal Codigo_VEN As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         ' The comma-joined tables act as inner joins, so a range whose seller or voucher type
         ' has no matching row is not listed.
