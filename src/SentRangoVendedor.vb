@@ -39,7 +39,6 @@ Public Class SentRangoVendedor
     Function DsRecorrerDescripcionVendedor(ByVal codigo_de_busqueda As Long, codigo_empresa As Integer) As DataSet
 
         cnn = ser.Abrir
-        sql = ""
         ' With the INNER JOIN, a seller whose CODSUCURSALPERTENECE has no SUCURSAL row returns
         ' no rows. A NULL issuing point comes back as an empty string.
         Me.sql = "SELECT RTRIM(V.NUMVENDEDOR) AS NUMVENDEDOR, RTRIM(V.DESVENDEDOR) AS DESVENDEDOR, RTRIM(RTRIM(S.NUMSUCURSAL)+' ' + RTRIM(S.DESSUCURSAL)) AS SUCURSAL,RTRIM(V.CODVENDEDOR) AS CODVENDEDOR,ISNULL(RTRIM(V.PUNTOEXPEDISION),'') AS PUNTOEXPEDISION FROM VENDEDOR V INNER JOIN SUCURSAL S ON V.CODSUCURSALPERTENECE = S.CODSUCURSAL WHERE V.CODVENDEDOR = " & codigo_de_busqueda & " AND V.CODEMPRESA = " & codigo_empresa & ""
@@ -56,7 +55,6 @@ Public Class SentRangoVendedor
     End Function
     Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As String, ByVal codigo_empresa As Integer) As DataSet
         cnn = ser.Abrir
-        sql = ""
         Me.sql = "SELECT RTRIM(CODCOMPROBANTE) AS CODCOMPROBANTE, rtrim(DESCOMPROBANTE) as DESCOMPROBANTE  FROM TIPOCOMPROBANTE  WHERE NUMTIPOCOMPRO = @NUMTIPOCOMPRO AND CODEMPRESA = " & codigo_empresa & ""
 
         da = New SqlDataAdapter(sql, cnn)
@@ -80,7 +78,6 @@ Public Class SentRangoVendedor
         cms.Connection = cnn
         cms.Transaction = myTrans
         Try
-            sql = ""
             ' sentFuncion.fechahora is used here as FECGRA, and its value is also passed again
             ' to the audit entry.
             Me.sql = "INSERT INTO RANGOVENDEDOR(CODVENDEDOR,CODEMPRESA,CODUSUARIO,CODSUCURSAL,CODCOMPROBANTE, RANGO1, RANGO2, ULTIMO,FECGRA,PUNTOEXPEDISION, NROTIMBRADO, FECHAVALIDEZ, FECHAINICIOVALIDEZ)VALUES ( @CODVENDEDOR, " & Codigo_Empresa & ", " & Codigo_Usuario & ", '" & Codigo_Sucursal & "', " & Codigo_Comprobante & " ," & Rango1 & ", " & Rango2 & "," & ultimonumero & ",'" & sentFuncion.fechahora & "',@PUNTO,@TIMBRADO, @FECHAVALIDEZ, @FECHAINICIOVALIDEZ)"
@@ -125,7 +122,6 @@ Public Class SentRangoVendedor
         ' Only this method creates a new BD.ABD before opening a connection.
         ser = New BD.ABD
         cnn = ser.Abrir
-        sql = ""
         ' The CASE yields the text 'True' or 'False', not a bit. A count of zero gives
         ' 'False'.
         Me.sql = "select case " & _
@@ -169,7 +165,6 @@ Public Class SentRangoVendedor
         cms.Connection = cnn
         cms.Transaction = myTrans
         Try
-            sql = ""
             Me.sql = "DELETE FROM RANGOVENDEDOR WHERE CODCOMPROBANTE = " & Codigo_Comprobante & " /*AND CODSUCURSAL = " & Codigo_Sucursal & "*/ AND CODVENDEDOR = @CODVENDEDOR AND CODEMPRESA = @CODEMPRESA"
             cms.CommandText = sql
             cms.Parameters.AddWithValue("@CODVENDEDOR", Codigo_VEN)
@@ -202,7 +197,6 @@ Public Class SentRangoVendedor
         cms.Connection = cnn
         cms.Transaction = myTrans
         Try
-            sql = ""
             ' CODSUCURSAL is not changed here. codigo_sucursal is used only to look up the
             ' branch description for the audit entry.
             Me.sql = "UPDATE RANGOVENDEDOR SET FECGRA = '" & sentFuncion.fechahora & "', RANGO1 = " & Rango1 & ", RANGO2 = " & Rango2 & ", PUNTOEXPEDISION = @PUNTO,NROTIMBRADO = @TIMBRADO, FECHAVALIDEZ = @FECHAVALIDEZ, ULTIMO = " & ultimonumero & "  , FECHAINICIOVALIDEZ = @FECHAINICIOVALIDEZ WHERE CODVENDEDOR = '" & Codigo_VEN & "' AND CODEMPRESA = " & Codigo_Empresa & " AND CODCOMPROBANTE = " & Codigo_Comprobante & " "
@@ -234,7 +228,6 @@ Public Class SentRangoVendedor
 
     Function CargarDetNumeroRecibo(ByVal Codigo_empresa As Long, ByVal Codigo_VEN As Long) As DataSet
         cnn = ser.Abrir
-        sql = ""
         ' The comma-joined tables act as inner joins, so a range whose seller or voucher type
         ' has no matching row is not listed.
         Me.sql = "SELECT NR.CODCOMPROBANTE AS CODCOMPROBANTE, RTRIM(T.NUMTIPOCOMPRO) AS NUMTIPOCOMPRO, RTRIM(T.DESCOMPROBANTE) AS DESCOMPROBANTE, " &
